@@ -1,0 +1,158 @@
+Imports System.ComponentModel
+Imports System.IO
+Imports System.Net
+Imports System.Text
+Imports System.Xml.Linq
+
+Public Class update
+    Public Delegate Sub updateEventHandler()
+    Public Event newUpdates As updateEventHandler
+    Private WithEvents myTimer As New Timer
+    Private u_foundUpdates As List(Of updateInformation)
+    Private u_complete As Boolean = False
+    Private u_URL As String
+
+    Sub New(ByVal URL As String)
+        u_URL = URL
+        myTimer.Interval = 14400000
+        checkForUpdates()
+    End Sub
+
+    Private Sub checkForUpdates()
+        Try
+            Dim myWorker As New BackgroundWorker
+            With myWorker
+                AddHandler .DoWork, AddressOf updateWork
+                .RunWorkerAsync()
+            End With
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Public Sub updateWork(sender As Object, e As DoWorkEventArgs)
+        Dim updates As XNamespace = ""
+        Dim udTriggate As XName = updates.GetName("update")
+        Dim udVersionT As XName = updates.GetName("version")
+        Dim udMinorCT As XName = updates.GetName("major")
+        Dim udsminorCT As XName = updates.GetName("minor")
+        Dim udMonthCT As XName = updates.GetName("month")
+        Dim udDayCT As XName = updates.GetName("day")
+        Dim udTextT As XName = updates.GetName("text")
+        Dim udDateCT As XName = updates.GetName("date")
+        Dim udURLx32 As XName = updates.GetName("URL32")
+        Dim udURLx64 As XName = updates.GetName("URL64")
+        Dim udRequired As XName = updates.GetName("required")
+
+        Dim newUpdate As Boolean = False
+        Dim temp As New List(Of updateInformation)
+
+        Dim tempUI As New updateInformation
+        With tempUI
+            .major = My.Application.Info.Version.Major
+            .minor = My.Application.Info.Version.Minor
+            .month = My.Application.Info.Version.Build
+            .day = My.Application.Info.Version.Revision
+        End With
+        Try
+            Dim request As HttpWebRequest = HttpWebRequest.Create(u_URL)
+            Dim response As HttpWebResponse = request.GetResponse()
+            If response.StatusCode = HttpStatusCode.OK Then
+                Dim ResponseStream As Stream = response.GetResponseStream
+                Dim xmlFile As XDocument = XDocument.Load(ResponseStream)
+                Dim CT_Individual As String
+                For Each udRec In xmlFile.Descendants(udTriggate)
+                    Dim ui As New updateInformation
+                    With ui
+                        .major = udRec.Descendants(udVersionT).Descendants(udMinorCT).Value
+                        .minor = udRec.Descendants(udVersionT).Descendants(udsminorCT).Value
+                        .month = udRec.Descendants(udVersionT).Descendants(udMonthCT).Value
+                        .day = udRec.Descendants(udVersionT).Descendants(udDayCT).Value
+                        CT_Individual = udRec.Descendants(udTextT).Value
+                        Dim updatesVar() As String = CT_Individual.Split(";")
+                        Dim textBuilder As New StringBuilder
+                        For Each item In updatesVar
+                            textBuilder.Append(" - ")
+                            textBuilder.Append(item)
+                            textBuilder.Append(Environment.NewLine)
+                        Next
+                        .text = textBuilder.ToString
+                        .mydate = udRec.Descendants(udDateCT).Value
+                        .URLx32 = udRec.Descendants(udURLx32).Value
+                        .URLx64 = udRec.Descendants(udURLx64).Value
+                        .requiredUpdate = udRec.Descendants(udRequired).Value
+                    End With
+                    If ui.major > tempUI.major Or (ui.major = tempUI.major And ui.minor > tempUI.minor) Then
+                        newUpdate = True
+                        If ui.requiredUpdate = True AndAlso temp.Count > 0 Then
+                            temp.Item(0).requiredUpdate = True
+                        End If
+                    End If
+                    temp.Add(ui)
+                Next
+
+                If newUpdate = True Then
+                    u_foundUpdates = temp
+                    u_complete = True
+                    RaiseEvent newUpdates()
+                End If
+            End If
+        Catch ex As Exception
+            u_complete = False
+        End Try
+    End Sub
+
+    Public ReadOnly Property getUpdates() As List(Of updateInformation)
+        Get
+            If u_complete Then
+                Return u_foundUpdates
+            Else
+                Return Nothing
+            End If
+        End Get
+    End Property
+    Public ReadOnly Property completed() As Boolean
+        Get
+            Return u_complete
+        End Get
+    End Property
+
+    Private Sub myTimerTick() Handles myTimer.Tick
+        checkForUpdates()
+    End Sub
+End Class
+Public Class updateInformation
+    Public major As Short
+    Public minor As Short
+    Public month As Short
+    Public day As Short
+    Public text As String
+    Private URL32 As String
+    Private URL64 As String
+    Public fileName32 As String
+    Public fileName64 As String
+    Public requiredUpdate As Boolean
+    Public mydate As String
+
+    Public Property URLx32() As String
+        Get
+            Return URL32
+        End Get
+        Set(ByVal value As String)
+            URL32 = value
+            If value.Contains("/") Then
+                fileName32 = URL32.Substring(URL32.LastIndexOf("/"), URL32.Length - URL32.LastIndexOf("/"))
+            End If
+        End Set
+    End Property
+    Public Property URLx64() As String
+        Get
+            Return URL64
+        End Get
+        Set(ByVal value As String)
+            URL64 = value
+            If value.Contains("/") Then
+                fileName64 = URL64.Substring(URL64.LastIndexOf("/"), URL64.Length - URL64.LastIndexOf("/"))
+            End If
+        End Set
+    End Property
+End Class
