@@ -15,6 +15,7 @@ Public Class update
     Sub New(ByVal URL As String)
         u_URL = URL
         myTimer.Interval = 14400000
+        myTimer.Start()
         checkForUpdates()
     End Sub
 
@@ -59,6 +60,7 @@ Public Class update
             If response.StatusCode = HttpStatusCode.OK Then
                 Dim ResponseStream As Stream = response.GetResponseStream
                 Dim xmlFile As XDocument = XDocument.Load(ResponseStream)
+                response.Close()
                 Dim CT_Individual As String
                 For Each udRec In xmlFile.Descendants(udTriggate)
                     Dim ui As New updateInformation

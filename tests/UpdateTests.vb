@@ -34,6 +34,30 @@ Public Class updateTests
     End Sub
 
     <Fact>
+    Public Sub timerChecksTheFeedAgain()
+        Using f As New feed(<updates><%= entry(99, 1, False) %></updates>)
+            Dim fired As Integer
+            Dim pump As New Thread(
+                Sub()
+                    Application.DoEvents()
+                    Dim check As New update(f.url)
+                    AddHandler check.newUpdates, Sub() Interlocked.Increment(fired)
+                    GetType(update).GetField("_myTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(check).Interval = 1000
+                    f.answer()
+                    Dim deadline = Now.AddSeconds(4.5)
+                    While Now < deadline
+                        Application.DoEvents()
+                        Thread.Sleep(20)
+                    End While
+                End Sub)
+            pump.Start()
+            pump.Join()
+            Assert.True(f.requests >= 4)
+            Assert.True(fired >= 4)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub olderEntriesRaiseNothing()
         Using f As New feed(<updates><%= entry(0, 9, True) %><%= entry(0, 1, False) %></updates>)
             Dim fired As New ManualResetEvent(False)
