@@ -8,10 +8,12 @@ Public Class updateTests
                </update>
     End Function
 
-    Private Shared Sub assertNoUpdates(check As update, fired As ManualResetEvent)
+    Private Shared Sub assertNoUpdates(fired As ManualResetEvent, ParamArray checks As update())
         Assert.False(fired.WaitOne(3000))
-        Assert.False(check.completed)
-        Assert.Null(check.getUpdates)
+        For Each check In checks
+            Assert.False(check.completed)
+            Assert.Null(check.getUpdates)
+        Next
     End Sub
 
     <Fact>
@@ -64,7 +66,7 @@ Public Class updateTests
             Dim check As New update(f.url)
             AddHandler check.newUpdates, Sub() fired.Set()
             f.answer()
-            assertNoUpdates(check, fired)
+            assertNoUpdates(fired, check)
         End Using
     End Sub
 
@@ -79,8 +81,7 @@ Public Class updateTests
             AddHandler check.newUpdates, Sub() fired.Set()
             AddHandler unreachable.newUpdates, Sub() fired.Set()
             f.answer()
-            assertNoUpdates(check, fired)
-            assertNoUpdates(unreachable, fired)
+            assertNoUpdates(fired, check, unreachable)
         End Using
     End Sub
 
