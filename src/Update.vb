@@ -59,8 +59,12 @@ Public Class update
             Dim response As HttpWebResponse = request.GetResponse()
             If response.StatusCode = HttpStatusCode.OK Then
                 Dim ResponseStream As Stream = response.GetResponseStream
-                Dim xmlFile As XDocument = XDocument.Load(ResponseStream)
-                response.Close()
+                Dim xmlFile As XDocument
+                Try
+                    xmlFile = XDocument.Load(ResponseStream)
+                Finally
+                    response.Close()
+                End Try
                 Dim CT_Individual As String
                 For Each udRec In xmlFile.Descendants(udTriggate)
                     Dim ui As New updateInformation
@@ -142,7 +146,7 @@ Public Class updateInformation
         Set(ByVal value As String)
             URL32 = value
             If value.Contains("/") Then
-                fileName32 = URL32.Substring(URL32.LastIndexOf("/"), URL32.Length - URL32.LastIndexOf("/"))
+                fileName32 = URL32.Substring(URL32.LastIndexOf("/") + 1, URL32.Length - URL32.LastIndexOf("/") - 1)
             End If
         End Set
     End Property
@@ -153,7 +157,7 @@ Public Class updateInformation
         Set(ByVal value As String)
             URL64 = value
             If value.Contains("/") Then
-                fileName64 = URL64.Substring(URL64.LastIndexOf("/"), URL64.Length - URL64.LastIndexOf("/"))
+                fileName64 = URL64.Substring(URL64.LastIndexOf("/") + 1, URL64.Length - URL64.LastIndexOf("/") - 1)
             End If
         End Set
     End Property

@@ -30,8 +30,8 @@ Public Class updateTests
             Assert.Equal({True, True, False}, list.Select(Function(i) i.requiredUpdate))
             Assert.Equal(" - fixes" & Environment.NewLine & " - speed" & Environment.NewLine, list(2).text)
             Assert.Equal("2026-12-01", list(2).mydate)
-            Assert.Equal("/a32.exe", list(2).fileName32)
-            Assert.Equal("/a64.exe", list(2).fileName64)
+            Assert.Equal("a32.exe", list(2).fileName32)
+            Assert.Equal("a64.exe", list(2).fileName64)
         End Using
     End Sub
 
@@ -86,9 +86,9 @@ Public Class updateTests
     End Sub
 
     <Fact>
-    Public Sub fileNameIsThePartFromTheLastSlash()
+    Public Sub fileNameIsThePartAfterTheLastSlash()
         Dim ui As New updateInformation With {.URLx32 = "http://host/v/setup32.exe", .URLx64 = "setup64.exe"}
-        Assert.Equal("/setup32.exe", ui.fileName32)
+        Assert.Equal("setup32.exe", ui.fileName32)
         Assert.Null(ui.fileName64)
     End Sub
 End Class
