@@ -32,14 +32,14 @@ Public Class update
 
     Public Sub updateWork(sender As Object, e As DoWorkEventArgs)
         Dim updates As XNamespace = ""
-        Dim udTriggate As XName = updates.GetName("update")
-        Dim udVersionT As XName = updates.GetName("version")
-        Dim udMinorCT As XName = updates.GetName("major")
-        Dim udsminorCT As XName = updates.GetName("minor")
-        Dim udMonthCT As XName = updates.GetName("month")
-        Dim udDayCT As XName = updates.GetName("day")
-        Dim udTextT As XName = updates.GetName("text")
-        Dim udDateCT As XName = updates.GetName("date")
+        Dim udUpdate As XName = updates.GetName("update")
+        Dim udVersion As XName = updates.GetName("version")
+        Dim udMajor As XName = updates.GetName("major")
+        Dim udMinor As XName = updates.GetName("minor")
+        Dim udMonth As XName = updates.GetName("month")
+        Dim udDay As XName = updates.GetName("day")
+        Dim udText As XName = updates.GetName("text")
+        Dim udDate As XName = updates.GetName("date")
         Dim udURLx32 As XName = updates.GetName("URL32")
         Dim udURLx64 As XName = updates.GetName("URL64")
         Dim udRequired As XName = updates.GetName("required")
@@ -66,14 +66,14 @@ Public Class update
                     response.Close()
                 End Try
                 Dim CT_Individual As String
-                For Each udRec In xmlFile.Descendants(udTriggate)
+                For Each udRec In xmlFile.Descendants(udUpdate)
                     Dim ui As New updateInformation
                     With ui
-                        .major = udRec.Descendants(udVersionT).Descendants(udMinorCT).Value
-                        .minor = udRec.Descendants(udVersionT).Descendants(udsminorCT).Value
-                        .month = udRec.Descendants(udVersionT).Descendants(udMonthCT).Value
-                        .day = udRec.Descendants(udVersionT).Descendants(udDayCT).Value
-                        CT_Individual = udRec.Descendants(udTextT).Value
+                        .major = udRec.Descendants(udVersion).Descendants(udMajor).Value
+                        .minor = udRec.Descendants(udVersion).Descendants(udMinor).Value
+                        .month = udRec.Descendants(udVersion).Descendants(udMonth).Value
+                        .day = udRec.Descendants(udVersion).Descendants(udDay).Value
+                        CT_Individual = udRec.Descendants(udText).Value
                         Dim updatesVar() As String = CT_Individual.Split(";")
                         Dim textBuilder As New StringBuilder
                         For Each item In updatesVar
@@ -82,7 +82,7 @@ Public Class update
                             textBuilder.Append(Environment.NewLine)
                         Next
                         .text = textBuilder.ToString
-                        .mydate = udRec.Descendants(udDateCT).Value
+                        .mydate = udRec.Descendants(udDate).Value
                         .URLx32 = udRec.Descendants(udURLx32).Value
                         .URLx64 = udRec.Descendants(udURLx64).Value
                         .requiredUpdate = udRec.Descendants(udRequired).Value
