@@ -1,5 +1,4 @@
 Imports System.ComponentModel
-Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Xml.Linq
@@ -58,14 +57,12 @@ Public Class update
             Dim request As HttpWebRequest = HttpWebRequest.Create(u_URL)
             Dim response As HttpWebResponse = request.GetResponse()
             If response.StatusCode = HttpStatusCode.OK Then
-                Dim ResponseStream As Stream = response.GetResponseStream
                 Dim xmlFile As XDocument
                 Try
-                    xmlFile = XDocument.Load(ResponseStream)
+                    xmlFile = XDocument.Load(response.GetResponseStream)
                 Finally
                     response.Close()
                 End Try
-                Dim CT_Individual As String
                 For Each udRec In xmlFile.Descendants(udUpdate)
                     Dim ui As New updateInformation
                     With ui
@@ -73,8 +70,7 @@ Public Class update
                         .minor = udRec.Descendants(udVersion).Descendants(udMinor).Value
                         .month = udRec.Descendants(udVersion).Descendants(udMonth).Value
                         .day = udRec.Descendants(udVersion).Descendants(udDay).Value
-                        CT_Individual = udRec.Descendants(udText).Value
-                        Dim updatesVar() As String = CT_Individual.Split(";")
+                        Dim updatesVar() As String = udRec.Descendants(udText).Value.Split(";")
                         Dim textBuilder As New StringBuilder
                         For Each item In updatesVar
                             textBuilder.Append(" - ")
