@@ -44,10 +44,10 @@ Public Class update
         Dim udRequired As XName = updates.GetName("required")
 
         Dim newUpdate As Boolean = False
-        Dim temp As New List(Of updateInformation)
+        Dim foundUpdates As New List(Of updateInformation)
 
-        Dim tempUI As New updateInformation
-        With tempUI
+        Dim runningVersion As New updateInformation
+        With runningVersion
             .major = My.Application.Info.Version.Major
             .minor = My.Application.Info.Version.Minor
             .month = My.Application.Info.Version.Build
@@ -70,9 +70,9 @@ Public Class update
                         .minor = udRec.Descendants(udVersion).Descendants(udMinor).Value
                         .month = udRec.Descendants(udVersion).Descendants(udMonth).Value
                         .day = udRec.Descendants(udVersion).Descendants(udDay).Value
-                        Dim updatesVar() As String = udRec.Descendants(udText).Value.Split(";")
+                        Dim textItems() As String = udRec.Descendants(udText).Value.Split(";")
                         Dim textBuilder As New StringBuilder
-                        For Each item In updatesVar
+                        For Each item In textItems
                             textBuilder.Append(" - ")
                             textBuilder.Append(item)
                             textBuilder.Append(Environment.NewLine)
@@ -83,17 +83,17 @@ Public Class update
                         .URLx64 = udRec.Descendants(udURLx64).Value
                         .requiredUpdate = udRec.Descendants(udRequired).Value
                     End With
-                    If ui.major > tempUI.major Or (ui.major = tempUI.major And ui.minor > tempUI.minor) Then
+                    If ui.major > runningVersion.major Or (ui.major = runningVersion.major And ui.minor > runningVersion.minor) Then
                         newUpdate = True
-                        If ui.requiredUpdate = True AndAlso temp.Count > 0 Then
-                            temp.Item(0).requiredUpdate = True
+                        If ui.requiredUpdate = True AndAlso foundUpdates.Count > 0 Then
+                            foundUpdates.Item(0).requiredUpdate = True
                         End If
                     End If
-                    temp.Add(ui)
+                    foundUpdates.Add(ui)
                 Next
 
                 If newUpdate = True Then
-                    u_foundUpdates = temp
+                    u_foundUpdates = foundUpdates
                     u_complete = True
                     RaiseEvent newUpdates()
                 End If
